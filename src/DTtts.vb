@@ -325,6 +325,7 @@ Partial Public Class DTtts
         End Get
         Set(ByVal Value As Boolean)
             varAllowAudioOutputFormatChangesOnNextSet = Value
+            Voice.AllowAudioOutputFormatChangesOnNextSet = Value
         End Set
     End Property
 

@@ -150,6 +150,9 @@ Public Class SpVoice
                 End If
             Next
             For Each w In words.Where(Function(run) run.Count > 0)
+                If r.Steps.Exists(Function(x) x.Kind = SpeechVoiceEvents.SVEWordBoundary) Then
+                    r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Sentence = s, .Level = 0, .Audio = silence})
+                End If
                 addMarks(w(0), s)
                 r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEWordBoundary, .Sentence = s, .Position = w(0), .Length = w.Last() - w(0) + 1})
                 r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Sentence = s, .Level = level})
@@ -160,7 +163,6 @@ Public Class SpVoice
                     r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEPhoneme, .Sentence = s, .Duration = CInt(ms), .Id = code, .NextId = nextCode})
                     r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEViseme, .Sentence = s, .Duration = CInt(ms), .Id = code Mod 22, .NextId = nextCode Mod 22, .Audio = sound})
                 Next
-                r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Sentence = s, .Level = 0, .Audio = silence})
             Next
         Next
         r.Sentences = sentences.Count

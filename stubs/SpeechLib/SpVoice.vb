@@ -177,7 +177,7 @@ Public Class SpVoice
     Public Function SpeakStream(ByVal Stream As ISpeechBaseStream, ByVal Flags As SpeechVoiceSpeakFlags) As Integer
         Dim r = Begin(Flags)
         Dim audio() As Byte = Nothing
-        Do While Stream.Read(audio, Stream.Format.SamplesPerSec \ 20 * Stream.Format.BlockAlign) > 0
+        Do While Stream.Read(audio, (Stream.Format.SamplesPerSec \ 20) * Stream.Format.BlockAlign) > 0
             r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Level = Peak(audio, Stream.Format), .Audio = audio})
         Loop
         Return Enqueue(r)

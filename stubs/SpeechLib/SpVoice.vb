@@ -89,7 +89,7 @@ Public Class SpVoice
     Public Function Speak(ByVal Text As String, ByVal Flags As SpeechVoiceSpeakFlags) As Integer
         If (Flags And SpeechVoiceSpeakFlags.SVSFIsFilename) <> 0 Then Text = IO.File.ReadAllText(Text)
         Dim r = Begin(Flags)
-        If Voice IsNot lastVoice Then r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEVoiceChange, .Token = Voice})
+        If Voice IsNot lastVoice Then r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEVoiceChange, .Token = Voice})
         lastVoice = Voice
         Dim ms = 100 * 3 ^ (-Rate / 10)
         Dim sound = Tone(output.Format, ms, Volume)
@@ -110,13 +110,15 @@ Public Class SpVoice
         End If
         spoken.AddRange(Enumerable.Range(from, Text.Length - from))
 
-        ' Sentences end at 。．！？.!? or a line break; white space around them is left out.
+        ' Sentences end at 。．！？.!?, a line break or the text's end; white space around them is
+        ' left out.
         Dim sentences As New List(Of List(Of Integer))
         Dim part As New List(Of Integer)
         For Each p In spoken.Concat({Text.Length})
-            Dim c = If(p < Text.Length, Text(p), vbLf)
-            If Not (c = vbCr OrElse c = vbLf OrElse part.Count = 0 AndAlso Char.IsWhiteSpace(c)) Then part.Add(p)
-            If (c = vbCr OrElse c = vbLf OrElse "。．！？.!?".IndexOf(c) >= 0) AndAlso part.Count > 0 Then
+            Dim c = If(p < Text.Length, Text(p), ControlChars.Lf)
+            Dim lineBreak = c = ControlChars.Cr OrElse c = ControlChars.Lf
+            If Not lineBreak AndAlso (part.Count > 0 OrElse Not Char.IsWhiteSpace(c)) Then part.Add(p)
+            If (lineBreak OrElse "。．！？.!?".IndexOf(c) >= 0) AndAlso part.Count > 0 Then
                 Do While Char.IsWhiteSpace(Text(part.Last()))
                     part.RemoveAt(part.Count - 1)
                 Loop
@@ -126,18 +128,19 @@ Public Class SpVoice
         Next
 
         Dim mark = 0
+        Dim firstWord = True
         Dim addMarks = Sub(before As Integer, sentence As Integer)
                            Do While mark < marks.Count AndAlso marks(mark).Index < before
                                Dim name = BookmarkTag.Match(marks(mark).Value).Groups(1).Value
                                Dim id = 0
                                Integer.TryParse(name, id)
-                               r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEBookmark, .Sentence = sentence, .Name = name, .Id = id})
+                               r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEBookmark, .Sentence = sentence, .Name = name, .Id = id})
                                mark += 1
                            Loop
                        End Sub
         For s = 0 To sentences.Count - 1
             Dim chars = sentences(s)
-            r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVESentenceBoundary, .Sentence = s, .Position = chars(0), .Length = chars.Last() - chars(0) + 1})
+            r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVESentenceBoundary, .Sentence = s, .Position = chars(0), .Length = chars.Last() - chars(0) + 1})
             ' A word is a run of characters that are neither white space nor punctuation; with
             ' SVSFNLPSpeakPunc each punctuation mark is a word of its own.
             Dim words As New List(Of List(Of Integer)) From {New List(Of Integer)}
@@ -150,18 +153,17 @@ Public Class SpVoice
                 End If
             Next
             For Each w In words.Where(Function(run) run.Count > 0)
-                If r.Steps.Exists(Function(x) x.Kind = SpeechVoiceEvents.SVEWordBoundary) Then
-                    r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Sentence = s, .Level = 0, .Audio = silence})
-                End If
+                If Not firstWord Then r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Sentence = s, .Level = 0, .Audio = silence})
+                firstWord = False
                 addMarks(w(0), s)
-                r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEWordBoundary, .Sentence = s, .Position = w(0), .Length = w.Last() - w(0) + 1})
-                r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Sentence = s, .Level = level})
+                r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEWordBoundary, .Sentence = s, .Position = w(0), .Length = w.Last() - w(0) + 1})
+                r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Sentence = s, .Level = level})
                 For i = 0 To w.Count - 1
                     addMarks(w(i), s)
                     Dim code = Convert.ToInt32(Text(w(i)))
                     Dim nextCode = If(i < w.Count - 1, Convert.ToInt32(Text(w(i + 1))), 0)
-                    r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEPhoneme, .Sentence = s, .Duration = CInt(ms), .Id = code, .NextId = nextCode})
-                    r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEViseme, .Sentence = s, .Duration = CInt(ms), .Id = code Mod 22, .NextId = nextCode Mod 22, .Audio = sound})
+                    r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEPhoneme, .Sentence = s, .Duration = CInt(ms), .Id = code, .NextId = nextCode})
+                    r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEViseme, .Sentence = s, .Duration = CInt(ms), .Id = code Mod 22, .NextId = nextCode Mod 22, .Audio = sound})
                 Next
             Next
         Next
@@ -178,7 +180,7 @@ Public Class SpVoice
         Dim r = Begin(Flags)
         Dim audio() As Byte = Nothing
         Do While Stream.Read(audio, (Stream.Format.SamplesPerSec \ 20) * Stream.Format.BlockAlign) > 0
-            r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Level = Peak(audio, Stream.Format), .Audio = audio})
+            r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEAudioLevel, .Level = Peak(audio, Stream.Format), .Audio = audio})
         Loop
         Return Enqueue(r)
     End Function
@@ -244,12 +246,12 @@ Public Class SpVoice
         End If
         streams += 1
         Dim r As New Rendering With {.Number = streams}
-        r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEStartInputStream, .Sentence = -1})
+        r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEStartInputStream, .Sentence = -1})
         Return r
     End Function
 
     Private Function Enqueue(ByVal r As Rendering) As Integer
-        r.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEEndInputStream, .Sentence = r.Sentences})
+        r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEEndInputStream, .Sentence = r.Sentences})
         queue.Add(r)
         done.Reset()
         state.LastStreamNumberQueued = r.Number
@@ -390,10 +392,6 @@ Public Class SpVoice
         Public Number, Index, Offset, Sentences, SkipFrom, SkipTo As Integer
         Public Stopped As Boolean
         Public ReadOnly Steps As New List(Of RenderStep)
-
-        Public Sub Add(ByVal st As RenderStep)
-            Steps.Add(st)
-        End Sub
     End Class
 
     Private Class VoiceStatus

@@ -99,12 +99,13 @@ Public Class SpVoice
         ' The characters spoken, by their place in the text; with SVSFIsXML tags are taken out and
         ' bookmarks kept.
         Dim spoken As New List(Of Integer)
-        Dim marks As New List(Of Match)
+        Dim marks As New List(Of KeyValuePair(Of Integer, String))
         Dim from = 0
         If (Flags And SpeechVoiceSpeakFlags.SVSFIsXML) <> 0 Then
             For Each tag As Match In Regex.Matches(Text, "<[^>]*>")
                 spoken.AddRange(Enumerable.Range(from, tag.Index - from))
-                If BookmarkTag.IsMatch(tag.Value) Then marks.Add(tag)
+                Dim bookmark = BookmarkTag.Match(tag.Value)
+                If bookmark.Success Then marks.Add(New KeyValuePair(Of Integer, String)(tag.Index, bookmark.Groups(1).Value))
                 from = tag.Index + tag.Length
             Next
         End If
@@ -130,8 +131,8 @@ Public Class SpVoice
         Dim mark = 0
         Dim firstWord = True
         Dim addMarks = Sub(before As Integer, sentence As Integer)
-                           Do While mark < marks.Count AndAlso marks(mark).Index < before
-                               Dim name = BookmarkTag.Match(marks(mark).Value).Groups(1).Value
+                           Do While mark < marks.Count AndAlso marks(mark).Key < before
+                               Dim name = marks(mark).Value
                                Dim id = 0
                                Integer.TryParse(name, id)
                                r.Steps.Add(New RenderStep With {.Kind = SpeechVoiceEvents.SVEBookmark, .Sentence = sentence, .Name = name, .Id = id})

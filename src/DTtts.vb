@@ -99,9 +99,10 @@ Partial Public Class DTtts
     Private varVoiceCnt As Integer
     Private varVoiceName As String = "たかし"  ' Voice Name Init
     ''' <summary>
-    ''' Kept when no listed voice matches varVoiceName; set to 0 when no voice is found.
+    ''' Starts at the first voice and is kept when no listed voice matches varVoiceName; set to 0 when
+    ''' no voice is found.
     ''' </summary>
-    Private varVoiceNameIndex As Integer = 6
+    Private varVoiceNameIndex As Integer = 0
     Private varRate As Integer = 6
     Private varVolume As Integer = 7
     Private varFormat As SpeechAudioFormatType = SpeechAudioFormatType.SAFT16kHz16BitMono
@@ -754,6 +755,7 @@ Partial Public Class DTtts
             Voice.WaitUntilDone(msTimeOut)
             SpFs.Close()
         Catch ex As Exception
+            SpFs.Close()
             Cursor = Cursors.Default
             Return (-2)    ' 生成失敗は-2
         End Try
@@ -1084,6 +1086,7 @@ Partial Public Class DTtts
                 Dim c2 As Color = t.Color
                 Dim br As New Drawing2D.LinearGradientBrush(rect, c2, c1, Drawing2D.LinearGradientMode.Horizontal)
                 g.FillRectangle(br, rect)
+                br.Dispose()
                 t.Color = c1
                 g.FillRectangle(t, (X), 1, (_width - X - 1), _height - 1)
             End If
@@ -1101,11 +1104,14 @@ Partial Public Class DTtts
                 Dim c2 As Color = t.Color
                 Dim br As New Drawing2D.LinearGradientBrush(rect, c1, c2, Drawing2D.LinearGradientMode.Vertical)
                 g.FillRectangle(br, rect)
+                br.Dispose()
                 t.Color = c1
                 g.FillRectangle(t, 1, 1, (_width - 1), (_height - Y - 1))
             End If
         End If
         g.DrawRectangle(Pens.Black, 0, 0, _width, _height)
+        t.Dispose()
+        g.Dispose()
 
     End Sub
 
@@ -1346,7 +1352,8 @@ Partial Public Class DTtts
             ' installed when the drop-down opens. Its constructor shows the no-voice message here
             ' as well.
             Dim _t As New DTtts()
-            Return New StandardValuesCollection(_t.DtVoicesName)
+            GetStandardValues = New StandardValuesCollection(_t.DtVoicesName)
+            _t.Dispose()
         End Function
         '標準値のリストのみを許可する
         Public Overrides Function GetStandardValuesExclusive(ByVal context As System.ComponentModel.ITypeDescriptorContext) As Boolean

@@ -33,6 +33,21 @@ Public Class DTttsTests
         Dim log = Record(tts)
         tts.Speak("a")
         Assert.Equal({"VoiceChange たかし"}, log)
+
+        ' With no voice of that name installed, the first voice is used.
+        Dim voicesFile = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Voices.txt")
+        Dim voices = IO.File.ReadAllText(voicesFile)
+        IO.File.WriteAllText(voicesFile, voices.Replace("たかし", "ひろし"))
+        Try
+            tts = New DTtts With {.Event_VoiceChange = True}
+        Finally
+            IO.File.WriteAllText(voicesFile, voices)
+        End Try
+        tts.GetNameToComboBoxA(combo)
+        Assert.Equal(0, combo.SelectedIndex)
+        log = Record(tts)
+        tts.Speak("a")
+        Assert.Equal({"VoiceChange けんじ"}, log)
     End Sub
 
     ' Job 2

@@ -1,5 +1,5 @@
-' Tests of the DTtts control, one a job of shared/JOBS.md and then the rules they rest on, run
-' through the SpeechLib stand-in (stubs/SpeechLib) and the voices of its Voices.txt.
+' Tests of the DTtts control, run through the SpeechLib stand-in (stubs/SpeechLib) and the voices
+' of its Voices.txt.
 Public Class DTttsTests
     ''' <summary>
     ''' Records the control's events as text, in the order raised.
@@ -22,7 +22,6 @@ Public Class DTttsTests
         Return combo.Items.Cast(Of String)().ToArray()
     End Function
 
-    ' Job 1
     <Fact>
     Public Sub StartListsTheVendorsVoicesAndSelectsTakashi()
         Dim tts As New DTtts With {.Event_VoiceChange = True}
@@ -50,7 +49,6 @@ Public Class DTttsTests
         Assert.Equal({"VoiceChange けんじ"}, log)
     End Sub
 
-    ' Job 2
     <Fact>
     Public Sub VoiceNameChoosesTheVoiceAndKeepsTheVoiceForAnUnknownName()
         Dim tts As New DTtts With {.Event_VoiceChange = True}
@@ -67,7 +65,6 @@ Public Class DTttsTests
         Assert.Equal({"けんじ", "たかし", "さくら"}, names.Cast(Of String)())
     End Sub
 
-    ' Job 3
     <Fact>
     Public Sub GetNameToComboBoxFiltersByGenderAndSelectsTheCurrentVoice()
         Dim tts As New DTtts
@@ -84,8 +81,8 @@ Public Class DTttsTests
         Assert.Equal(2, combo.SelectedIndex)
     End Sub
 
-    ' Job 4, and job 5's rule that an event whose flag is off is not raised (AudioLevel included,
-    ' though the meter asks the voice for it)
+    ' Also checks that an event whose flag is off is not raised (AudioLevel included, though the
+    ' meter asks the voice for it).
     <Fact>
     Public Sub SpeakRaisesWordEventsAtTheirPositions()
         Dim tts As New DTtts With {.Event_WordBoundary = True}
@@ -125,7 +122,6 @@ Public Class DTttsTests
         Assert.Equal({"Word 0+4", "Word 5+4", "Bookmark end 0", "Word 22+1", "Word 0+1", "Word 1+1", "Word 3+1"}, log)
     End Sub
 
-    ' Job 5
     <Fact>
     Public Sub EventFlagsRaiseEachEventWithItsPositionsIdsAndNames()
         Dim tts As New DTtts With {.Event_StartInputStream = True, .Event_EndInputStream = True, .Event_VoiceChange = True,
@@ -138,7 +134,7 @@ Public Class DTttsTests
             "Word 23+1", "AudioLevel 70", "Phoneme 99>0", "Viseme 11>0", "EndStream 1"}, log)
     End Sub
 
-    ' Job 6, and SpeakReset's return of the meter to zero
+    ' Also checks that SpeakReset returns the meter to zero.
     <Fact>
     Public Sub MeterShowsTheAudioLevelAsABar()
         For Each style In {DTtts.METERSTYLE.Horizontal, DTtts.METERSTYLE.Vertical}
@@ -174,7 +170,6 @@ Public Class DTttsTests
         End Using
     End Function
 
-    ' Job 7
     <Fact>
     Public Sub SpeakSkipResetAndPauseControlTheSpeechFromItsEvents()
         Dim skipper As New DTtts With {.Event_SentenceBoundary = True, .Event_WordBoundary = True}
@@ -204,7 +199,6 @@ Public Class DTttsTests
         Assert.Equal(DTtts.SpeechRunState.SRSEIsSpeaking, pauser.STS_RunningState)
     End Sub
 
-    ' Job 8
     <Fact>
     Public Sub StatusPropertiesDescribeTheLastSpeech()
         Dim tts As New DTtts
@@ -217,7 +211,6 @@ Public Class DTttsTests
         Assert.Equal(DTtts.SpeechRunState.SRSEDone, tts.STS_RunningState)
     End Sub
 
-    ' Job 9, with job 11's StreamFormat
     <Fact>
     Public Sub WaveFileMakeWritesTheSpeechInStreamFormat()
         Dim tts As New DTtts With {.StreamFormat = DTtts.SpeechAudioFormatType.SAFT8kHz8BitMono}
@@ -238,7 +231,6 @@ Public Class DTttsTests
         Assert.Equal(-2, tts.WaveFileMake(IO.Path.GetTempFileName(), "/no/such/text.txt"))
     End Sub
 
-    ' Job 10
     <Fact>
     Public Sub WaveFilePlaySpeaksTheSamplesWithoutTheHeader()
         Dim tts As New DTtts With {.Event_StartInputStream = True, .Event_EndInputStream = True, .Event_AudioLevel = True}
@@ -251,7 +243,6 @@ Public Class DTttsTests
         Assert.Equal({"StartStream 1", "AudioLevel 70", "AudioLevel 70", "AudioLevel 70", "AudioLevel 70", "EndStream 1"}, log)
     End Sub
 
-    ' Job 11
     <Fact>
     Public Sub StreamFormatSetsTheVoicesOutputUnlessFormatChangesAreAllowed()
         Dim tts As New DTtts With {.Event_WordBoundary = True, .StreamFormat = DTtts.SpeechAudioFormatType.SAFT8kHz8BitMono}
@@ -266,7 +257,6 @@ Public Class DTttsTests
         Assert.Equal({0, 1284, 0, 7080}, positions)
     End Sub
 
-    ' Job 13
     <Fact>
     Public Sub DesignerWritesChangedPropertiesOnlyAndHidesInheritedOnes()
         Dim tts As New DTtts
